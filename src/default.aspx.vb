@@ -46,26 +46,27 @@ Partial Public Class selfdestruct_default
     Sub QuerySelfDestructMessage()
         Dim strDatabaseSQLInfo As String = ""
         Dim strSelfDestructMessage As String = ""
+        Dim apiResponse As WebResponse = Nothing
 
         Try
 
             ' setup the code to talk with a self signed SSL certificate
-            ' we need to trap and trust everything here - because we're the ones who created the token to be passed
+            ' we need to trap and trust everything on this API request alone - because we're the ones who created the token to be passed
 
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-            ServicePointManager.ServerCertificateValidationCallback = Function(sender As Object, cert As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As Security.SslPolicyErrors) True
             Dim SiteURL As String = Session("SiteURL").TrimEnd("/") & "/"
 
             Dim APIURL As String = SiteURL & "api/selfdestruct/" & Request.QueryString("id")
 
             Dim apiRequest As WebRequest = WebRequest.Create(APIURL)
+            CType(apiRequest, HttpWebRequest).ServerCertificateValidationCallback = Function(sender As Object, cert As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As Security.SslPolicyErrors) True
 
             ' We're passing a "GET" request
             apiRequest.Method = "GET"
             ' Set the ContentType property of the WebRequest.
             apiRequest.ContentType = "application/json; charset=utf-8"
             ' Get the response.
-            Dim apiResponse As WebResponse = apiRequest.GetResponse()
+            apiResponse = apiRequest.GetResponse()
             ' Get the stream containing content returned by the server.
             Dim dataStream As Stream = apiResponse.GetResponseStream()
             ' Open the stream using a StreamReader for easy access.
@@ -136,6 +137,8 @@ Partial Public Class selfdestruct_default
                 System.Web.HttpContext.Current.Session("stacktrace") = ex.StackTrace.ToString
                 System.Web.HttpContext.Current.Response.Redirect("customerror.aspx", True)
             End If
+        Finally
+            If apiResponse IsNot Nothing Then apiResponse.Dispose()
         End Try
     End Sub
 
@@ -220,6 +223,7 @@ Partial Public Class selfdestruct_default
         Dim strSQL As String = ""
         Dim strErrorInformation As String = ""
         Dim objCommand As OleDb.OleDbCommand
+        Dim objConnection As OleDb.OleDbConnection = Nothing
         Dim intResult As Integer = 0
         Dim intRecordAffected As Integer = 0
         Dim intPasswordID2 As Object = Nothing
@@ -235,7 +239,7 @@ Partial Public Class selfdestruct_default
             If System.Web.HttpContext.Current.Session("PassiveNode") = False Then
 
 
-                Dim objConnection As New OleDb.OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+                objConnection = New OleDb.OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
 
 
                 strSQL = "SET NOCOUNT ON "
@@ -294,8 +298,11 @@ Partial Public Class selfdestruct_default
                 System.Web.HttpContext.Current.Session("ErrorCode") = ex.Message.ToString
                 System.Web.HttpContext.Current.Session("stacktrace") = ex.StackTrace.ToString
                 System.Web.HttpContext.Current.Response.Redirect("/error/customerror.aspx", False)
+                Throw
             End If
 
+        Finally
+            If objConnection IsNot Nothing Then objConnection.Dispose()
         End Try
 
     End Sub
@@ -316,10 +323,11 @@ Partial Public Class selfdestruct_default
 
         Dim strSQL As String = ""
         Dim strSiteURL As String = ""
+        Dim objConnection As OleDb.OleDbConnection = Nothing
 
         Try
 
-            Dim objConnection As New OleDb.OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+            objConnection = New OleDb.OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
 
             objConnection.Open()
 
@@ -349,6 +357,8 @@ Partial Public Class selfdestruct_default
 
             System.Web.HttpContext.Current.Response.Redirect("/error/customerror.aspx?ErrorCode=" & System.Web.HttpContext.Current.Server.UrlEncode(ex.Message) & "&stacktrace=" & System.Web.HttpContext.Current.Server.UrlEncode(ex.StackTrace), True)
 
+        Finally
+            If objConnection IsNot Nothing Then objConnection.Dispose()
         End Try
 
     End Sub
