@@ -82,18 +82,11 @@ Public Class default_aspx
         Dim ctrl As New HtmlHead("head")
         Head1 = ctrl
         ctrl.ID = "Head1"
-        Dim iconLink As HtmlLink = __BuildControl__control2()
-        Dim styleLink As HtmlLink
-        Dim title As HtmlTitle
-        Dim headLiteral As Literal
         Dim parser As IParserAccessor = ctrl
-        parser.AddParsedSubObject(iconLink)
-        styleLink = __BuildControl__control3()
-        parser.AddParsedSubObject(styleLink)
-        title = __BuildControl__control4()
-        parser.AddParsedSubObject(title)
-        headLiteral = __BuildControllitHead()
-        parser.AddParsedSubObject(headLiteral)
+        parser.AddParsedSubObject(__BuildControl__control2())
+        parser.AddParsedSubObject(__BuildControl__control3())
+        parser.AddParsedSubObject(__BuildControl__control4())
+        parser.AddParsedSubObject(__BuildControllitHead())
         ' Reads characters 0 to 660 of the shared string resource. The form slices continue at 660
         ' (+395 = 1055), so the offsets must stay contiguous.
         parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(0, 660, True))
@@ -160,29 +153,19 @@ Public Class default_aspx
         Dim ctrl As New HtmlForm()
         form1 = ctrl
         ctrl.ID = "form1"
-        Dim logo As HtmlImage
-        Dim headingImage As Image
-        Dim messageLabel As Label
-        Dim noViewImg As Image
-        Dim noViewLabel As Label
         Dim parser As IParserAccessor = ctrl
         ' Insertion order here is render order. These literals open and close divs around the
         ' controls, so reordering or removing one breaks the markup nesting.
         parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(660, 395, True))
-        logo = __BuildControlPasswordstateLogo()
-        parser.AddParsedSubObject(logo)
+        parser.AddParsedSubObject(__BuildControlPasswordstateLogo())
         parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(1055, 553, True))
-        headingImage = __BuildControlImage2()
-        parser.AddParsedSubObject(headingImage)
+        parser.AddParsedSubObject(__BuildControlImage2())
         parser.AddParsedSubObject(New LiteralControl("&nbsp;Self Destruct Message</div>                        " & vbCrLf & "                        <div class=""line"" style=""width: 100%; margin-top: -5px; padding-bottom: 0px;""></div> " & vbCrLf & "                        "))
-        messageLabel = __BuildControlSelfDestrucMessage()
-        parser.AddParsedSubObject(messageLabel)
+        parser.AddParsedSubObject(__BuildControlSelfDestrucMessage())
         parser.AddParsedSubObject(New LiteralControl(vbCrLf & "             " & vbCrLf & "                        <br /><br />" & vbCrLf & "                        "))
-        noViewImg = __BuildControlNoViewImage()
-        parser.AddParsedSubObject(noViewImg)
+        parser.AddParsedSubObject(__BuildControlNoViewImage())
         parser.AddParsedSubObject(New LiteralControl("&nbsp;"))
-        noViewLabel = __BuildControlNoViewsLabel()
-        parser.AddParsedSubObject(noViewLabel)
+        parser.AddParsedSubObject(__BuildControlNoViewsLabel())
         ' Closes the four divs opened by the earlier resource literals.
         parser.AddParsedSubObject(New LiteralControl(vbCrLf & "                </div>" & vbCrLf & "            </div>" & vbCrLf & "        </div>" & vbCrLf & "    </div>" & vbCrLf & "    "))
         Return ctrl
@@ -191,15 +174,11 @@ Public Class default_aspx
     <DebuggerNonUserCode()>
     Private Sub __BuildControlTree(ByVal __ctrl As default_aspx)
         InitializeCulture()
-        Dim head As HtmlHead
-        Dim form As HtmlForm
         Dim parser As IParserAccessor = __ctrl
         parser.AddParsedSubObject(New LiteralControl(vbCrLf & vbCrLf & "<!DOCTYPE html>" & vbCrLf & vbCrLf & "<html xmlns=""http://www.w3.org/1999/xhtml"">" & vbCrLf))
-        head = __BuildControlHead1()
-        parser.AddParsedSubObject(head)
+        parser.AddParsedSubObject(__BuildControlHead1())
         parser.AddParsedSubObject(New LiteralControl(vbCrLf & "<body>" & vbCrLf & "    "))
-        form = __BuildControlform1()
-        parser.AddParsedSubObject(form)
+        parser.AddParsedSubObject(__BuildControlform1())
         parser.AddParsedSubObject(New LiteralControl(vbCrLf & "</body>" & vbCrLf & "</html>" & vbCrLf))
     End Sub
 
