@@ -152,7 +152,7 @@ Partial Public Class selfdestruct_default
             Using objConnection As New OleDb.OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
 
 
-                Dim objCommand As New OleDb.OleDbCommand(strSQL, objConnection)
+                Dim objCommand As OleDb.OleDbCommand
 
                 strSQL = "INSERT INTO [DebugInfo] (DebugDateTime, Category, DebugInformation, EventType) "
                 strSQL = strSQL & "VALUES (?, ?, ?, ?)"
@@ -215,9 +215,8 @@ Partial Public Class selfdestruct_default
     End Sub
     Public Shared Function GetCurrentDateTime() As DateTime
         Dim d As DateTime = DateTime.Now
-        Dim d2 = New DateTime(d.Year, d.Month, d.Day, d.Hour, d.Minute, d.Second, d.Kind)
 
-        Return d2
+        Return New DateTime(d.Year, d.Month, d.Day, d.Hour, d.Minute, d.Second, d.Kind)
     End Function
     Public Shared Sub AddAuditing(ByVal strActivity As String, ByVal strDescription As String, ByVal intPasswordListID As Integer, ByVal intPasswordID As Integer, ByVal FromUserID As String, ByVal FromFirstName As String, ByVal FromSurname As String)
         Dim strSQL As String = ""
@@ -276,7 +275,7 @@ Partial Public Class selfdestruct_default
 
                 objConnection.Open()
 
-                intResult = CInt(CLng(objCommand.ExecuteScalar))
+                intResult = CInt(objCommand.ExecuteScalar)
 
                 objConnection.Close()
 
